@@ -1,0 +1,262 @@
+Imports System.Net
+Imports System.xml
+Imports System.xml.serialization
+Imports System.xml.Xsl
+Imports System.xml.XPath
+Imports System.IO
+Imports System.Data.DataSet
+
+Namespace ExDAV
+''' <summary>
+''' This Class holds the response from calls to ExRequest objects.  Its main function is to
+''' reinterpret the returned XML into objects, datasets, etc.
+''' </summary>
+Public Class ExResponse
+    Inherits MarshalByRefObject
+    ''' <summary>
+    ''' Holds the URI of the requesting URL
+    ''' </summary>
+    Private m_URI As Uri
+
+    ''' <summary>
+    ''' Holds the Status Code of the web request end.  Normally HTTP.
+    ''' </summary>
+    Private m_StatusCode As String
+    ''' <summary>
+    ''' Holds the description of the status code
+    ''' </summary>
+    Private m_StatusDesc As String
+    ''' <summary>
+    ''' Holds the raw XML response from the server
+    ''' </summary>
+    Private m_RawXML As String
+
+    Private m_ExObject As ExObject
+    Private m_ResultType As ResultType
+    Public ReadOnly Property ResponseXML() As String
+        Get
+            Return m_RawXML
+        End Get
+    End Property
+    Public ReadOnly Property StatCode() As String
+        Get
+            Return m_StatusCode
+        End Get
+    End Property
+    Public ReadOnly Property StatDesc() As String
+        Get
+            Return m_StatusDesc
+        End Get
+    End Property
+    Public ReadOnly Property uURI() As Uri
+        Get
+            Return m_URI
+        End Get
+    End Property
+
+    Private m_HTTPWebResponse As HttpWebResponse = Nothing
+
+    Public ReadOnly Property HTTPResponse() As HttpWebResponse
+        Get
+            Return m_HTTPWebResponse
+        End Get
+    End Property
+    Friend Enum ResultType
+        Search
+        Find
+        Creation
+        Update
+        Deletion
+    End Enum
+    Friend Property RequestResultType() As ResultType
+        Get
+            Return m_ResultType
+        End Get
+        Set(ByVal Value As ResultType)
+            m_ResultType = Value
+        End Set
+    End Property
+
+    Public Sub New()
+    End Sub
+
+    Public Sub New(ByVal uURI As Uri, ByVal sResponse As String, Optional ByVal sStatCode As String = "", Optional ByVal sStatDesc As String = "", Optional ByVal oResp As HttpWebResponse = Nothing)
+        If uURI Is Nothing Then
+            m_URI = Nothing
+        Else
+            m_URI = uURI
+        End If
+
+        If oResp Is Nothing Then
+            m_HTTPWebResponse = Nothing
+        Else
+            m_HTTPWebResponse = oResp
+        End If
+        m_RawXML = sResponse
+        m_StatusCode = sStatCode
+        m_StatusDesc = sStatDesc
+    End Sub
+
+    Public Function GetExObject() As ExObject
+        If m_ExObject Is Nothing Then
+            Dim stylesheet As New XslTransform
+            Dim sw As New StringWriter
+            Dim doc As New XmlDocument
+            Dim resp As New XmlDocument
+            Dim myAttribute As XmlAttribute
+            Dim newAttribute As XmlAttribute
+            Dim xmlNS As XmlNamespaceManager
+            Dim s As String
+            Dim node As XmlNode
+            Dim r As XPathNavigator
+            Dim r2 As XPathNavigator
+            Dim xml_ex As XmlSerializer
+            Dim sr As System.IO.StringReader
+            Try
+                If Not m_ResultType = ResultType.Find Then
+                    Throw New ExDAVException(New Uri("http://tempuri.org"), "You cannot transform an object from any type of request other than a find")
+                End If
+                resp.Load("http://webservices.campus.example/exdavservice/ExTransform.xslt")
+                doc.XmlResolver = Nothing
+                doc.LoadXml(m_RawXML)
+                xmlNS = New XmlNamespaceManager(resp.NameTable)
+                xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
+                node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
+                node.Attributes("select").Value = "string('" & Replace(m_URI.ToString, " ", "%20") & "')"
+                For Each myAttribute In doc.DocumentElement.Attributes
+                    newAttribute = resp.createAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
+                    newAttribute.Value = myAttribute.Value
+                    resp.DocumentElement.Attributes.Append(newAttribute)
+                Next
+                r = doc.CreateNavigator
+                r2 = resp.CreateNavigator
+                stylesheet.Load(r2)
+                stylesheet.Transform(r, Nothing, sw)
+                s = sw.ToString
+                sr = New System.IO.StringReader(s)
+                xml_ex = New XmlSerializer(GetType(ExObject))
+                m_ExObject = CType(xml_ex.Deserialize(sr), ExObject)
+            Catch ExDAVerr As ExDAVException
+                Throw ExDAVerr
+            Catch Ex As Exception
+                m_ExObject = Nothing
+            End Try
+        End If
+        If m_ExObject Is Nothing Then
+            Return Nothing
+        Else
+            Return m_ExObject
+        End If
+    End Function
+    Public Function GetDataSet(ByVal strDataSetName As String, ByVal strTableName As String) As DataSet
+        Dim ds As New DataSet
+        Dim stylesheet As New XslTransform
+        Dim sw As New StringWriter
+        Dim doc As New XmlDocument
+        Dim resp As New XmlDocument
+        Dim myAttribute As XmlAttribute
+        Dim newAttribute As XmlAttribute
+        Dim xmlNS As XmlNamespaceManager
+        Dim sr As System.IO.StringReader
+        Dim node As XmlNode
+        Dim r As XPathNavigator
+        Dim r2 As XPathNavigator
+
+        If strDataSetName = "" Then strDataSetName = "DsResponses"
+        If strTableName = "" Then strTableName = "Responses"
+
+        If Not ValidateNames(strDataSetName) Then
+            Throw New ExDAVException(m_URI, "Invalid Data Set Name.  Only letters and '_' are allowed")
+        End If
+        If Not ValidateNames(strTableName) Then
+            Throw New ExDAVException(m_URI, "Invalid Table Name.  Only letters and '_' are allowed")
+        End If
+
+        resp.Load("http://webservices.campus.example/exdavservice/DsTransform.xslt")
+        doc.XmlResolver = Nothing
+        doc.LoadXml(m_RawXML)
+        xmlNS = New XmlNamespaceManager(resp.NameTable)
+        xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
+        node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
+        node.Attributes("select").Value = "string('" & Replace(m_URI.ToString, " ", "%20") & "')"
+        node = resp.SelectSingleNode("//xsl:variable[@name='DataSetName']", xmlNS)
+        node.Attributes("select").Value = "string('" & strDataSetName & "')"
+        For Each node In resp.SelectNodes("//xsl:variable[@name='TableName']", xmlNS)
+            node.Attributes("select").Value = "string('" & strTableName & "')"
+        Next
+        For Each myAttribute In doc.DocumentElement.Attributes
+            newAttribute = resp.CreateAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
+            newAttribute.Value = myAttribute.Value
+            resp.DocumentElement.Attributes.Append(newAttribute)
+        Next
+        r = doc.CreateNavigator
+        r2 = resp.CreateNavigator
+        stylesheet.Load(r2)
+        stylesheet.Transform(r, Nothing, sw)
+        sr = New System.IO.StringReader(sw.ToString)
+        ds.ReadXml(sr)
+        Return ds
+    End Function
+    Public Function GetDatasetXMLReader(ByVal strDataSetName As String, ByVal strTableName As String) As System.IO.StringReader
+        Dim ds As New DataSet
+        ds = GetDataSet(strDataSetName, strTableName)
+        Dim sr As New System.IO.StringReader(ds.GetXml)
+        Return sr
+    End Function
+    Public Function GetDatasetSchemaXMLReader(ByVal strDataSetName As String, ByVal strTableName As String) As System.IO.StringReader
+        Dim ds As New DataSet
+        ds = GetDataSet(strDataSetName, strTableName)
+        Dim sr As New System.IO.StringReader(ds.GetXmlSchema)
+        Return sr
+    End Function
+    Public Function GetXMLDOM() As XmlDocument
+        Dim doc As New XmlDocument
+        doc.XmlResolver = Nothing
+        doc.LoadXml(m_RawXML)
+        Return doc
+    End Function
+    Public Function IsOK() As Boolean
+        Dim myStatus As String
+        myStatus = Left(m_StatusCode, 1)
+        If myStatus = "1" Or myStatus = "2" Then
+            Return True
+        End If
+        If myStatus = "3" Or myStatus = "4" Then
+            Return False
+        End If
+        If myStatus = "5" Then
+            Return False
+        End If
+        Return False
+    End Function
+    Public Function GetNamedProp(ByVal sURN As String, ByVal sLocalName As String) As ExProperty
+        If Me.IsOK Then
+            Dim myExObj As ExObject = Me.GetExObject
+            Dim myExProp As ExProperty = myExObj.ExProps(sURN, sLocalName)
+            Return myExProp
+        Else
+            Return Nothing
+        End If
+    End Function
+    Friend Sub SetURIAsString(ByVal NewURI As String)
+        m_URI = New Uri(NewURI)
+    End Sub
+    Friend Sub SetResponseXML(ByVal NewXML As String, Optional ByVal bAskedFor() As Boolean = Nothing)
+        m_RawXML = NewXML
+    End Sub
+    Private Function ValidateNames(ByVal s As String) As Boolean
+        Dim c As Char
+        Dim c2C() As Char
+        c2C = s.ToCharArray
+        For Each c In c2C
+            If Not Char.IsLetter(c) Then
+                If Not c = "_"c Then
+                    Return False
+                End If
+            End If
+        Next
+        Return True
+    End Function
+End Class
+
+End Namespace
