@@ -2,6 +2,7 @@ Imports Exchange2007.ExDAV
 
 Namespace ExDAV
 Public Class ExProperties : Inherits ExDAVCollection
+    Private iLastPrefix1, iLastPrefix2, iLastPrefix3 As Integer
     Default Public Overloads Property Item(ByVal Index As Integer) As ExProperty
         Get
             Return CType(List(Index), ExProperty)
