@@ -116,7 +116,7 @@ Public Class ExResponse
                 If Not m_ResultType = ResultType.Find Then
                     Throw New ExDAVException(New Uri("http://tempuri.org"), "You cannot transform an object from any type of request other than a find")
                 End If
-                resp.Load("http://webservices.campus.example/exdavservice/ExTransform.xslt")
+                resp.Load(My.Settings.ExDAVServiceURL & "ExTransform.xslt")
                 doc.XmlResolver = Nothing
                 doc.LoadXml(m_RawXML)
                 xmlNS = New XmlNamespaceManager(resp.NameTable)
@@ -172,7 +172,7 @@ Public Class ExResponse
             Throw New ExDAVException(m_URI, "Invalid Table Name.  Only letters and '_' are allowed")
         End If
 
-        resp.Load("http://webservices.campus.example/exdavservice/DsTransform.xslt")
+        resp.Load(My.Settings.ExDAVServiceURL & "DsTransform.xslt")
         doc.XmlResolver = Nothing
         doc.LoadXml(m_RawXML)
         xmlNS = New XmlNamespaceManager(resp.NameTable)

@@ -17,6 +17,14 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://webservices.campus.example/exdavservice/")>  _
+        Public ReadOnly Property ExDAVServiceURL() As String
+            Get
+                Return CType(Me("ExDAVServiceURL"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 
