@@ -7,15 +7,10 @@ Imports System.Web.SessionState
 <Collection("Exchange server")>
 Public Class Exchange2007Tests
 
-    ' Mono's System.Web puts its web.config reader in place of the application's configuration on
-    ' first use, and that reader fails outside a web host: the tests keep the application's.
-    Private Shared ReadOnly ConfigSystem As FieldInfo = GetType(ConfigurationManager).GetField("configSystem", BindingFlags.Static Or BindingFlags.NonPublic)
-
     ''' <summary>The portal's session of a signed-in user, as its sign-in leaves it.</summary>
     Private Shared Sub SignIn(ByVal userName As String, ByVal password As String)
-        Dim appConfig As Object = ConfigSystem.GetValue(Nothing)
         Dim context As New HttpContext(New HttpRequest("", "http://127.0.0.1/Messages2007.aspx", ""), New HttpResponse(New StringWriter()))
-        ConfigSystem.SetValue(Nothing, appConfig)
+        ExchangeServerFixture.ConfigSystem.SetValue(Nothing, ExchangeServerFixture.AppConfigSystem)
         SessionStateUtility.AddHttpSessionStateToContext(context, New HttpSessionStateContainer("test", New SessionStateItemCollection(), _
             New HttpStaticObjectsCollection(), 20, True, HttpCookieMode.UseCookies, SessionStateMode.InProc, False))
         context.Session("DocumentUserId") = "u1"
@@ -39,7 +34,7 @@ Public Class Exchange2007Tests
 
     ' Mono hands out a new copy of appSettings on each read, built from the configuration it holds.
     Private Shared Sub SetExchangeURL(ByVal url As String)
-        Dim system As Object = ConfigSystem.GetValue(Nothing)
+        Dim system As Object = ExchangeServerFixture.AppConfigSystem
         Dim config As Configuration = CType(system.GetType().GetField("cfg", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(system), Configuration)
         config.AppSettings.Settings("ExchangeURL").Value = url
     End Sub

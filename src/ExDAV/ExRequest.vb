@@ -145,6 +145,7 @@ Public Class ExRequest
             rstStream = oWebResponse.GetResponseStream
             dv = New System.IO.StreamReader(rstStream)
             foo = dv.ReadToEnd
+            dv.Close()
             If foo = "" Then foo = "<?xml version=""1.0"" ?><NoResponse></NoResponse>" '----- This is where we are getting the unintelligible nothing response
             Return New ExResponse(m_URI, foo, CType(Resp.StatusCode, String), Resp.StatusDescription, Resp)
         Catch WebEx As WebException

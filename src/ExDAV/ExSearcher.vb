@@ -208,7 +208,7 @@ Public Class ExSearcher
             resp = GetDAVResponse(rBytes, req)
             resp.RequestResultType = ExResponse.ResultType.Find
         Catch ExDerr As ExDAVException
-            myErr3 = New ExDAVException(Me.uURI, ExDerr.ToString)
+            myErr3 = New ExDAVException(Me.uURI, ExDerr.ToString, ExDerr.ResponseError.ResponseXML, ExDerr.WebResponse)
             Throw myErr3
         End Try
         Return resp
