@@ -5,8 +5,8 @@
 set -e
 cd "$(dirname "$0")"
 root=$PWD
-dotnet build src/Exchange2007.vbproj -v q -nologo
-dotnet build stubs/ExchangeServer/ExchangeServer.vbproj -v q -nologo
+dotnet build src/Exchange2007.vbproj -v q -nologo -clp:ErrorsOnly
+dotnet build stubs/ExchangeServer/ExchangeServer.vbproj -v q -nologo -clp:ErrorsOnly
 
 rm -rf .site && mkdir -p .site/bin .site/tmp
 cp src/*.aspx src/web.config stubs/Host/SignIn.aspx .site/
