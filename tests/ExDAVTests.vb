@@ -51,6 +51,8 @@ Public Class ExDAVTests
 
         Assert.Equal("Invalid exchange server address set in the Office configuration.", _
             Assert.Throws(Of ApplicationException)(Function() ExchangeHelper.AuthenticateSecureOWA("no server", "", "alice", "alice-pw")).Message)
+        Assert.Equal("Error occurred while trying exchange authentication.", _
+            Assert.Throws(Of ApplicationException)(Function() ExchangeHelper.AuthenticateSecureOWA("http://127.0.0.1:1", "", "alice", "alice-pw")).Message)
     End Sub
 
     <Fact>
