@@ -37,7 +37,7 @@ http {
 }
 CONF
 
-trap 'kill $(jobs -p) 2>/dev/null' EXIT
+trap 'kill $(jobs -p) 2>/dev/null; exit' INT TERM EXIT
 mono stubs/ExchangeServer/bin/ExchangeServer.exe "$exchange_port" stubs/ExchangeServer/mailboxes.xml &
 fastcgi-mono-server4 /applications=/:"$root/.site" /socket=tcp:127.0.0.1:9000 &
 nginx -c "$root/.site/nginx.conf" &
