@@ -24,7 +24,6 @@ Public Class MailServer
     Private Class Resource
         Public Path As String
         Public IsFolder As Boolean
-        Public Body As String = ""
         Public Props As New Dictionary(Of String, String)
     End Class
 
@@ -52,11 +51,10 @@ Public Class MailServer
                 AddResource(folder, True, "urn:content-classes:mailfolder")
                 For Each itemNode As XmlElement In folderNode.ChildNodes.OfType(Of XmlElement)()
                     Dim item As Resource = AddResource(folder & "/" & itemNode.GetAttribute("name"), False, "urn:content-classes:" & itemNode.LocalName)
-                    item.Body = itemNode.InnerText
                     For Each attr As XmlAttribute In itemNode.Attributes
                         If attr.Name <> "name" Then item.Props(If(attr.Name.StartsWith("dt"), Calendar, Mail) & attr.Name) = attr.Value
                     Next
-                    If item.Body <> "" Then item.Props(Mail & "textdescription") = item.Body
+                    If itemNode.InnerText <> "" Then item.Props(Mail & "textdescription") = itemNode.InnerText
                 Next
             Next
         Next
@@ -223,7 +221,6 @@ Public Class MailServer
                 Dim deep As Boolean = request.HttpMethod = "MOVE" OrElse request.Headers("Depth") <> "0"
                 For Each source As Resource In (New Resource() {target}).Concat(If(deep, Descendants(target, False), New List(Of Resource))).ToList()
                     Dim copy As Resource = AddResource(destination & source.Path.Substring(target.Path.Length), source.IsFolder, "")
-                    copy.Body = source.Body
                     For Each prop As KeyValuePair(Of String, String) In source.Props
                         If prop.Key <> DAV & "id" Or request.HttpMethod = "MOVE" Then copy.Props(prop.Key) = prop.Value
                     Next
@@ -340,9 +337,8 @@ Public Class MailServer
     Private Shared Sub ReadMessage(ByVal item As Resource, ByVal message As String)
         Dim headers As Specialized.NameValueCollection = ReadHeaders(message)
         Dim bodyStart As Integer = message.IndexOf(vbCrLf & vbCrLf)
-        item.Body = If(bodyStart < 0, "", message.Substring(bodyStart + 4))
         item.Props(Mail & "subject") = If(headers("Subject"), "")
-        item.Props(Mail & "textdescription") = item.Body
+        item.Props(Mail & "textdescription") = If(bodyStart < 0, "", message.Substring(bodyStart + 4))
     End Sub
 
     Private Shared Function ReadHeaders(ByVal message As String) As Specialized.NameValueCollection
