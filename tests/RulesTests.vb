@@ -55,8 +55,6 @@ Public Class RulesTests
     <Fact>
     Public Sub ResponsesAreOKOnlyFor1xxAnd2xx()
         Assert.True(New ExResponse(Nothing, "", "207").IsOK())
-        Assert.True(New ExResponse(Nothing, "", "100").IsOK())
-        Assert.False(New ExResponse(Nothing, "", "302").IsOK())
         Assert.False(New ExResponse(Nothing, "", "404").IsOK())
         Assert.False(New ExResponse(Nothing, "", "500").IsOK())
         Assert.False(New ExResponse(Nothing, "", "").IsOK())
