@@ -114,14 +114,18 @@ Public Class ExDAVTests
         Dim status As HttpStatusCode = ExMailer.SendMessage(New Uri(ServerURL).Authority, "alice", "CAMPUS", "alice-pw", _
             {"bob@campus.example"}, "alice@campus.example", "Agenda", "See you at ten.")
         Assert.Equal(HttpStatusCode.Created, status)
+        Assert.Equal(HttpStatusCode.Created, ExMailer.SendMessage({"bob@campus.example"}, "Notice", "From the default mailbox."))
 
         Dim s As New ExSearcher(ServerURL & "/exchange/bob/inbox")
         s.Credential = New NetworkCredential("bob", "bob-pw")
         s.ExProps.Add("urn:schemas:httpmail:", "fromname")
         s.ExProps.Add("urn:schemas:httpmail:", "textdescription")
-        Dim mail As DataRow = s.Search("WHERE ""urn:schemas:httpmail:subject"" = 'Agenda' AND ""urn:schemas:httpmail:read"" = false", True).GetDataSet("", "").Tables(0).Rows(0)
-        Assert.Equal("Alice Archer", mail("fromname"))
-        Assert.Equal("See you at ten.", mail("textdescription"))
+        Dim mails As DataTable = s.Search("WHERE ""urn:schemas:httpmail:read"" = false ORDER BY ""urn:schemas:httpmail:fromname""", True).GetDataSet("", "").Tables(0)
+        Assert.Equal(2, mails.Rows.Count)
+        Assert.Equal("Alice Archer", mails.Rows(0)("fromname"))
+        Assert.Equal("See you at ten.", mails.Rows(0)("textdescription"))
+        Assert.Equal("Default Mailbox", mails.Rows(1)("fromname"))
+        Assert.Equal("From the default mailbox.", mails.Rows(1)("textdescription"))
     End Sub
 
     <Fact>

@@ -17,10 +17,13 @@ Public Class ExchangeServerFixture
     Public Sub New()
         server.Start(New Uri(ServerURL).Port)
         ' Mono's settings provider finds no configuration file under the test host, which has no
-        ' entry assembly: ExDAV's transforms are taken from the repo's copy here.
+        ' entry assembly: ExDAV's transforms are taken from the repo's copy here, and ExMailer's
+        ' default mailbox is the stand-in's.
         Dim settings As Type = Type.GetType("Exchange2007.My.MySettings, Exchange2007")
-        settings.GetProperty("Item").SetValue(settings.GetProperty("Default").GetValue(Nothing), _
+        Dim values As Object = settings.GetProperty("Default").GetValue(Nothing)
+        settings.GetProperty("Item").SetValue(values, _
             IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/exdavservice/")), {"ExDAVServiceURL"})
+        settings.GetProperty("Item").SetValue(values, ServerURL & "/exchange/defaultmailbox", {"DefaultMailboxURL"})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

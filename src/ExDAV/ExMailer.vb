@@ -18,7 +18,7 @@ Namespace ExDAV
 
             Dim hsc As HttpStatusCode
             Try
-                Dim sSubmissionUrl As String = ExMailer.GetSubmissionURL("http://default.exchange.server/exchange/defaultmailbox", "defaultusername", "defaultpassword", "defaultdomain")
+                Dim sSubmissionUrl As String = ExMailer.GetSubmissionURL(My.Settings.DefaultMailboxURL, "defaultusername", "defaultpassword", "defaultdomain")
                 Dim sMessage As String = ExMailer.BuildSMTPRequest(sTo, "defaultemail@default.exchange.domain", sSubject, sBody, "text/plain")
                 Dim hwr As HttpWebResponse = ExMailer.SendRequest(sSubmissionUrl, sMessage, "defaultusername", "defaultpassword", "defaultdomain")
                 hsc = hwr.StatusCode
@@ -34,7 +34,7 @@ Namespace ExDAV
             ByVal sSubject As String, ByVal sBody As String, _
             ByVal sContentType As String) As HttpStatusCode
 
-            Dim sSubmissionUrl As String = ExMailer.GetSubmissionURL("http://default.exchange.server/exchange/defaultmailbox", "defaultusername", "defaultpassword", "defaultdomain")
+            Dim sSubmissionUrl As String = ExMailer.GetSubmissionURL(My.Settings.DefaultMailboxURL, "defaultusername", "defaultpassword", "defaultdomain")
             Dim sMessage As String = ExMailer.BuildSMTPRequest(sTo, "defaultemail@default.exchange.domain", sSubject, sBody, sContentType)
             Dim hwr As HttpWebResponse = ExMailer.SendRequest(sSubmissionUrl, sMessage, "defaultusername", "defaultpassword", "defaultdomain")
             Return hwr.StatusCode
@@ -159,6 +159,7 @@ Namespace ExDAV
                 ' state: it returns HTTP 500 error.
                 Dim newWr As WebResponse = wr.GetResponse()
                 hwr = CType(newWr, HttpWebResponse)
+                hwr.GetResponseStream().Close()
 
                 Return hwr
 

@@ -25,6 +25,14 @@ Namespace My
                 Return CType(Me("ExDAVServiceURL"),String)
             End Get
         End Property
+        
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://default.exchange.server/exchange/defaultmailbox")>  _
+        Public ReadOnly Property DefaultMailboxURL() As String
+            Get
+                Return CType(Me("DefaultMailboxURL"),String)
+            End Get
+        End Property
     End Class
 End Namespace
 

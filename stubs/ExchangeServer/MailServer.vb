@@ -17,7 +17,7 @@ Public Class MailServer
     Private Const SubmissionName As String = "##DavMailSubmissionURI##"
 
     Private Class User
-        Public Domain, Name, Password, Email, DisplayName As String
+        Public Domain, Name, [Alias], Password, Email, DisplayName As String
     End Class
 
     ''' <summary>A folder or item; Props are keyed by namespace and local name run together.</summary>
@@ -40,11 +40,12 @@ Public Class MailServer
             Dim u As New User
             u.Domain = userNode.GetAttribute("domain")
             u.Name = userNode.GetAttribute("name")
+            u.Alias = If(userNode.HasAttribute("alias"), userNode.GetAttribute("alias"), u.Name)
             u.Password = userNode.GetAttribute("password")
             u.Email = userNode.GetAttribute("email")
             u.DisplayName = userNode.GetAttribute("displayname")
             users.Add(u)
-            Dim root As String = "/exchange/" & u.Name
+            Dim root As String = "/exchange/" & u.Alias
             AddResource(root, True, "urn:content-classes:folder")
             For Each folderNode As XmlElement In userNode.SelectNodes("folder")
                 Dim folder As String = root & "/" & folderNode.GetAttribute("name")
@@ -170,7 +171,7 @@ Public Class MailServer
 
     Private Shared Function OwnedBy(ByVal path As String, ByVal u As User) As Boolean
         Dim segments As String() = path.Split("/"c)
-        Return segments.Length > 2 AndAlso segments(2).Equals(u.Name, StringComparison.OrdinalIgnoreCase)
+        Return segments.Length > 2 AndAlso segments(2).Equals(u.Alias, StringComparison.OrdinalIgnoreCase)
     End Function
 
 #End Region
@@ -323,7 +324,7 @@ Public Class MailServer
         For Each recipient As String In If(headers.GetValues("To"), New String() {})
             For Each u As User In users
                 If recipient.Trim().Equals(u.Email, StringComparison.OrdinalIgnoreCase) Then
-                    Dim item As Resource = AddResource("/exchange/" & u.Name & "/inbox/" & Guid.NewGuid().ToString("N") & ".eml", False, "urn:content-classes:message")
+                    Dim item As Resource = AddResource("/exchange/" & u.Alias & "/inbox/" & Guid.NewGuid().ToString("N") & ".eml", False, "urn:content-classes:message")
                     ReadMessage(item, message)
                     item.Props(Mail & "fromname") = sender.DisplayName
                     item.Props(Mail & "fromemail") = If(headers("From"), sender.Email)
