@@ -84,7 +84,7 @@ Public Class Messages2007
     End Sub
 
     Private Sub DisplayError(ByVal errorMessage As String)
-        Response.Write(String.Format("<script>var errorMessage = '{0}';</script>", errorMessage))
+        Response.Write(String.Format("<script>var errorMessage = '{0}';</script>", HttpUtility.JavaScriptStringEncode(HttpUtility.HtmlEncode(errorMessage))))
     End Sub
 
 

@@ -33,7 +33,7 @@ Public Class OpenExchange2007
 
             End If
         Catch ex As Exception
-            Response.Write(ex.Message)
+            Response.Write(HttpUtility.HtmlEncode(ex.Message))
         End Try
     End Sub
 

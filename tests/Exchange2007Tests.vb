@@ -3,6 +3,7 @@ Imports System.IO
 Imports System.Reflection
 Imports System.Web
 Imports System.Web.SessionState
+Imports System.Web.UI
 
 <Collection("Exchange server")>
 Public Class Exchange2007Tests
@@ -82,6 +83,17 @@ Public Class Exchange2007Tests
         Dim ex As ApplicationException = Assert.Throws(Of ApplicationException)(Function() exchange.GetNewMails())
         Assert.Equal(Messages.ErrorAccessingExchange, ex.Message)
         Assert.IsType(Of ExDAVException)(ex.InnerException)
+    End Sub
+
+    <Fact>
+    Public Sub NewMailBoxShowsTheFailureAsText()
+        ' Mono's Page constructor reads the site's configuration, which only a web host has: the page
+        ' is made without it, with the response that a request would give it.
+        Dim output As New StringWriter()
+        Dim page As Object = Runtime.Serialization.FormatterServices.GetUninitializedObject(GetType(Messages2007))
+        GetType(Page).GetField("_response", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(page, New HttpResponse(output))
+        GetType(Messages2007).GetMethod("DisplayError", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(page, {"The string '14/12/2026' is not a <valid> date."})
+        Assert.Equal("<script>var errorMessage = 'The string &#39;14/12/2026&#39; is not a &lt;valid&gt; date.';</script>", output.ToString())
     End Sub
 
     <Theory>
