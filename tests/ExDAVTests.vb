@@ -69,6 +69,9 @@ Public Class ExDAVTests
         Dim inbox As ExSearcher = Searcher("inbox")
         inbox.ExProps.Add("urn:schemas:httpmail:", "subject")
         Assert.Equal({"Minutes of the board"}, Subjects(inbox.Search("WHERE ""urn:schemas:httpmail:read"" = true", True)))
+        Assert.Equal({"Minutes of the board", "Portal release notes"}, Subjects(inbox.Search( _
+            "WHERE ""urn:schemas:httpmail:datereceived"" < '2026-12-14' ORDER BY ""urn:schemas:httpmail:subject""", True)))
+        Assert.Equal({"Crème brûlée & café"}, Subjects(deep.Search("WHERE ""urn:schemas:httpmail:subject"" = 'Crème brûlée & café'", True)))
         Assert.Contains("WHERE", Assert.Throws(Of ExDAVException)(Function() inbox.Search("ORDER BY ""DAV:id""", True)).Message)
     End Sub
 
@@ -90,6 +93,14 @@ Public Class ExDAVTests
         Dim party As ExObject = calendar.Children(0)
         Assert.False(party.IsFolder)
         Assert.Equal("2026-12-18T17:00:00Z", party.ExProps("urn:schemas:calendar:", "dtstart").Value)
+        Assert.Equal("Bob's notes", ServerValue("Bob's notes", "DAV:", "displayname"))
+
+        SetSetting("ExDAVServiceURL", TransformsURL & "missing/")
+        Try
+            Assert.Throws(Of ExDAVException)(Function() s.Find(True).GetNamedProp("DAV:", "displayname"))
+        Finally
+            SetSetting("ExDAVServiceURL", TransformsURL)
+        End Try
     End Sub
 
     <Fact>
@@ -107,12 +118,16 @@ Public Class ExDAVTests
         Assert.Contains("name=""Mails""", response.GetDatasetSchemaXMLReader("Mails", "Mail").ReadToEnd())
         Assert.Contains("Data Set Name", Assert.Throws(Of ExDAVException)(Function() response.GetDataSet("Mails 2", "Mail")).Message)
         Assert.Contains("Table Name", Assert.Throws(Of ExDAVException)(Function() response.GetDataSet("Mails", "Mail-1")).Message)
+
+        Dim notes As ExSearcher = Searcher("Bob's notes")
+        notes.ExProps.Add("urn:schemas:httpmail:", "subject")
+        Assert.Equal("Crème brûlée & café", notes.Search("WHERE ""DAV:isfolder"" = false", True).GetDataSet("Notes", "Note").Tables("Note").Rows(0)("subject"))
     End Sub
 
     <Fact>
     Public Sub SendMessageReachesTheRecipientsInbox()
         Dim status As HttpStatusCode = ExMailer.SendMessage(New Uri(ServerURL).Authority, "alice", "CAMPUS", "alice-pw", _
-            {"bob@campus.example"}, "alice@campus.example", "Agenda", "See you at ten.")
+            {"bob@campus.example"}, "alice@campus.example", "Agenda", "See you at ten at Café Müller.")
         Assert.Equal(HttpStatusCode.Created, status)
         Assert.Equal(HttpStatusCode.Created, ExMailer.SendMessage({"bob@campus.example"}, "Notice", "From the default mailbox."))
 
@@ -123,7 +138,7 @@ Public Class ExDAVTests
         Dim mails As DataTable = s.Search("WHERE ""urn:schemas:httpmail:read"" = false ORDER BY ""urn:schemas:httpmail:fromname""", True).GetDataSet("", "").Tables(0)
         Assert.Equal(2, mails.Rows.Count)
         Assert.Equal("Alice Archer", mails.Rows(0)("fromname"))
-        Assert.Equal("See you at ten.", mails.Rows(0)("textdescription"))
+        Assert.Equal("See you at ten at Café Müller.", mails.Rows(0)("textdescription"))
         Assert.Equal("Default Mailbox", mails.Rows(1)("fromname"))
         Assert.Equal("From the default mailbox.", mails.Rows(1)("textdescription"))
     End Sub
@@ -141,7 +156,7 @@ Public Class ExDAVTests
     <Fact>
     Public Sub UpdateWritesThePropertiesEachFlagAllows()
         Dim m As ExModifier = Modifier("updated.eml")
-        m.ExProps.Add("urn:schemas:httpmail:", "subject", "one")
+        m.ExProps.Add("urn:schemas:httpmail:", "subject", "één")
         m.ExProps.Add("urn:example:", "kept", "k1")
         m.Update(True, ExModifier.ModifierFlags.AddIfNotExistsOverwriteIfExists)
 
@@ -149,7 +164,7 @@ Public Class ExDAVTests
         m.ExProps.Add("urn:schemas:httpmail:", "subject", "two")
         m.ExProps.Add("urn:example:", "added", "a1")
         m.Update(True, ExModifier.ModifierFlags.AddIfNotExistsFailIfExists)
-        Assert.Equal("one", ServerValue("updated.eml", "urn:schemas:httpmail:", "subject"))
+        Assert.Equal("één", ServerValue("updated.eml", "urn:schemas:httpmail:", "subject"))
         Assert.Equal("a1", ServerValue("updated.eml", "urn:example:", "added"))
 
         m = Modifier("updated.eml")
@@ -198,9 +213,9 @@ Public Class ExDAVTests
         Assert.Equal("1", ServerValue("projects", "DAV:", "iscollection"))
 
         Dim m As ExModifier = Modifier("archive")
-        m.ExProps.Add("urn:example:", "note", "kept")
+        m.ExProps.Add("urn:example:", "note", "gardé")
         Assert.Equal("201", m.CreateFolder(True).StatCode)
-        Assert.Equal("kept", ServerValue("archive", "urn:example:", "note"))
+        Assert.Equal("gardé", ServerValue("archive", "urn:example:", "note"))
     End Sub
 
 End Class

@@ -7,6 +7,7 @@ Public Class ExchangeServerFixture
     Implements IDisposable
 
     Public Shared ReadOnly ServerURL As String = ConfigurationManager.AppSettings("ExchangeURL")
+    Public Shared ReadOnly TransformsURL As String = IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/exdavservice/"))
     ' Mono's System.Web puts its web.config reader in place of the application's configuration on
     ' first use (HttpUtility included), and that reader fails outside a web host: the tests keep
     ' the application's, which is read above.
@@ -19,11 +20,13 @@ Public Class ExchangeServerFixture
         ' Mono's settings provider finds no configuration file under the test host, which has no
         ' entry assembly: ExDAV's transforms are taken from the repo's copy here, and ExMailer's
         ' default mailbox is the stand-in's.
+        SetSetting("ExDAVServiceURL", TransformsURL)
+        SetSetting("DefaultMailboxURL", ServerURL & "/exchange/defaultmailbox")
+    End Sub
+
+    Public Shared Sub SetSetting(ByVal name As String, ByVal value As String)
         Dim settings As Type = Type.GetType("Exchange2007.My.MySettings, Exchange2007")
-        Dim values As Object = settings.GetProperty("Default").GetValue(Nothing)
-        settings.GetProperty("Item").SetValue(values, _
-            IO.Path.GetFullPath(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../../src/exdavservice/")), {"ExDAVServiceURL"})
-        settings.GetProperty("Item").SetValue(values, ServerURL & "/exchange/defaultmailbox", {"DefaultMailboxURL"})
+        settings.GetProperty("Item").SetValue(settings.GetProperty("Default").GetValue(Nothing), value, {name})
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

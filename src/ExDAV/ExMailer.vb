@@ -111,7 +111,7 @@ Namespace ExDAV
             Next
             sMessage = strTo + _
                 "Subject: " + sSubject + vbCrLf + _
-                "Date: " + DateTime.Now.ToString("s") + vbCrLf + _
+                "Date: " + DateTime.UtcNow.ToString("r") + vbCrLf + _
                 "X-Mailer: ExDAV Mailer" + vbCrLf + _
                 "MIME-Version: 1.0" + vbCrLf + _
                 "Content-Type: " + sContentType + ";" + vbCrLf + vbCrLf + _
@@ -142,7 +142,7 @@ Namespace ExDAV
 
             Dim hwr As HttpWebResponse
             Dim wr As WebRequest = CType(HttpWebRequest.Create(sURL), HttpWebRequest)
-            Dim byContent As Byte() = Text.Encoding.ASCII.GetBytes(sContent)
+            Dim byContent As Byte() = Text.Encoding.UTF8.GetBytes(sContent)
 
             wr.PreAuthenticate = True
             wr.Credentials = New NetworkCredential(sUsername, sPassword, sDomain)
@@ -152,8 +152,11 @@ Namespace ExDAV
 
             Try
                 Dim stOut As Stream = wr.GetRequestStream()
-                stOut.Write(byContent, 0, byContent.Length)
-                stOut.Close()
+                Try
+                    stOut.Write(byContent, 0, byContent.Length)
+                Finally
+                    stOut.Close()
+                End Try
 
                 ' This call might fail if the object is not in a valid
                 ' state: it returns HTTP 500 error.
@@ -165,6 +168,8 @@ Namespace ExDAV
 
             Catch wex As WebException
                 hwr = CType(wex.Response, HttpWebResponse)
+                If hwr Is Nothing Then Throw
+                hwr.GetResponseStream().Close()
                 Return hwr
 
             End Try

@@ -51,8 +51,8 @@ Namespace ExDAV
         ' an one-dimensional Array.
         Public Sub CopyTo(ByVal arr As Array, ByVal index As Int32) Implements ICollection.CopyTo
             Dim i As Int32
-            For i = index To m_size - 1
-                arr.SetValue(m_list(i), i - index)
+            For i = 0 To m_size - 1
+                arr.SetValue(m_list(i), index + i)
             Next i
         End Sub
 

@@ -166,6 +166,7 @@ Public Class ExRequest
                   "</Message></EXDAVError>"
             Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", foo, Resp)
         Catch Ex As Exception
+            foo = "<?xml version=""1.0"" ?><EXDAVError type=""" & Ex.GetType.Name & """><Message>" & System.Security.SecurityElement.Escape(Ex.Message) & "</Message></EXDAVError>"
             Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", foo)
         End Try
     End Function

@@ -99,7 +99,7 @@ Public Class ExResponse
 
     Public Function GetExObject() As ExObject
         If m_ExObject Is Nothing Then
-            Dim stylesheet As New XslTransform
+            Dim stylesheet As New XslCompiledTransform
             Dim sw As New StringWriter
             Dim doc As New XmlDocument
             Dim resp As New XmlDocument
@@ -122,7 +122,7 @@ Public Class ExResponse
                 xmlNS = New XmlNamespaceManager(resp.NameTable)
                 xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
                 node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
-                node.Attributes("select").Value = "string('" & Replace(m_URI.ToString, " ", "%20") & "')"
+                node.Attributes("select").Value = "string('" & Replace(Replace(m_URI.ToString, " ", "%20"), "'", "%27") & "')"
                 For Each myAttribute In doc.DocumentElement.Attributes
                     newAttribute = resp.createAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
                     newAttribute.Value = myAttribute.Value
@@ -139,7 +139,7 @@ Public Class ExResponse
             Catch ExDAVerr As ExDAVException
                 Throw ExDAVerr
             Catch Ex As Exception
-                m_ExObject = Nothing
+                Throw New ExDAVException(m_URI, Ex.Message)
             End Try
         End If
         If m_ExObject Is Nothing Then
@@ -150,7 +150,7 @@ Public Class ExResponse
     End Function
     Public Function GetDataSet(ByVal strDataSetName As String, ByVal strTableName As String) As DataSet
         Dim ds As New DataSet
-        Dim stylesheet As New XslTransform
+        Dim stylesheet As New XslCompiledTransform
         Dim sw As New StringWriter
         Dim doc As New XmlDocument
         Dim resp As New XmlDocument
@@ -178,7 +178,7 @@ Public Class ExResponse
         xmlNS = New XmlNamespaceManager(resp.NameTable)
         xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
         node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
-        node.Attributes("select").Value = "string('" & Replace(m_URI.ToString, " ", "%20") & "')"
+        node.Attributes("select").Value = "string('" & Replace(Replace(m_URI.ToString, " ", "%20"), "'", "%27") & "')"
         node = resp.SelectSingleNode("//xsl:variable[@name='DataSetName']", xmlNS)
         node.Attributes("select").Value = "string('" & strDataSetName & "')"
         For Each node In resp.SelectNodes("//xsl:variable[@name='TableName']", xmlNS)

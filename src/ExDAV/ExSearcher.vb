@@ -93,8 +93,8 @@ Public Class ExSearcher
             strSearch = strSearch & " FROM SCOPE('shallow traversal of """ & Me.uURI.AbsoluteUri.ToString & """') "
         End If
         strSearch = strSearch & sWhere
-        strReq = ("<?xml version=""1.0""?><D:searchrequest xmlns:D = ""DAV:""><D:sql>" & strSearch & "</D:sql></D:searchrequest>")
-        rBytes = System.Text.Encoding.ASCII.GetBytes(strReq)
+        strReq = ("<?xml version=""1.0""?><D:searchrequest xmlns:D = ""DAV:""><D:sql>" & System.Security.SecurityElement.Escape(strSearch) & "</D:sql></D:searchrequest>")
+        rBytes = System.Text.Encoding.UTF8.GetBytes(strReq)
         dt = New ExDAV.DepthTranslater
         strDepth = dt.GetStringFromDepth(Me.Depth)
         If bSecure Then
