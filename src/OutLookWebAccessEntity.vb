@@ -37,19 +37,19 @@ Public Class OutLookWebAccessEntity
 
     Public Property CalenderEndTime() As String
         Get
-            Return _calendarstarttime
+            Return _calendarendtime
         End Get
         Set(ByVal Value As String)
-            _calendarstarttime = Value
+            _calendarendtime = Value
         End Set
     End Property
 
     Public Property CalenderStartTime() As String
         Get
-            Return _calendarendtime
+            Return _calendarstarttime
         End Get
         Set(ByVal Value As String)
-            _calendarendtime = Value
+            _calendarstarttime = Value
         End Set
     End Property
 
