@@ -120,15 +120,13 @@ Public Class ExRequest
     Friend Function GetDAVResponse(ByVal arrData() As Byte, ByVal HTTPRequest As WebRequest) As ExResponse
         Dim Resp As HTTPWebResponse 'WebResponse casted to HTTPWebResponse
         Dim oWebResponse As WebResponse       'Obtained WebResponse local var
-        Dim vbRespData As IO.Stream
-        Dim doc2 As New xmlDocument
 
         Dim rstStream As IO.Stream '  Stuffs we are going to stream back to the client
-        Dim dv As System.IO.StreamReader
+        Dim reader As System.IO.StreamReader
 
         Dim myStatusCode As String = ""
         Dim myStatusDesc As String = ""
-        Dim foo As String
+        Dim sResponseXML As String
         Try
             'if we have post data, submit it into the stream
             If Not arrData Is Nothing Then
@@ -143,11 +141,11 @@ Public Class ExRequest
 
             'Load XML response
             rstStream = oWebResponse.GetResponseStream
-            dv = New System.IO.StreamReader(rstStream)
-            foo = dv.ReadToEnd
-            dv.Close()
-            If foo = "" Then foo = "<?xml version=""1.0"" ?><NoResponse></NoResponse>" '----- This is where we are getting the unintelligible nothing response
-            Return New ExResponse(m_URI, foo, CType(Resp.StatusCode, String), Resp.StatusDescription, Resp)
+            reader = New System.IO.StreamReader(rstStream)
+            sResponseXML = reader.ReadToEnd
+            reader.Close()
+            If sResponseXML = "" Then sResponseXML = "<?xml version=""1.0"" ?><NoResponse></NoResponse>" '----- This is where we are getting the unintelligible nothing response
+            Return New ExResponse(m_URI, sResponseXML, CType(Resp.StatusCode, String), Resp.StatusDescription, Resp)
         Catch WebEx As WebException
             'Collect Status codes if we can:
             Resp = CType(WebEx.Response, HTTPWebResponse)
@@ -157,17 +155,17 @@ Public Class ExRequest
             End If
             'Create a false response if we can't get one:
             ' I pass the status code up as an XL attribute
-            foo = "<?xml version=""1.0"" ?><EXDAVError type=""WebRequest Error""><Code>" _
+            sResponseXML = "<?xml version=""1.0"" ?><EXDAVError type=""WebRequest Error""><Code>" _
                   & myStatusCode & _
                   "</Code><Description>" & _
                   myStatusDesc & _
                   "</Description><Message>" & _
                   WebEx.Message & _
                   "</Message></EXDAVError>"
-            Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", foo, Resp)
+            Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", sResponseXML, Resp)
         Catch Ex As Exception
-            foo = "<?xml version=""1.0"" ?><EXDAVError type=""" & Ex.GetType.Name & """><Message>" & System.Security.SecurityElement.Escape(Ex.Message) & "</Message></EXDAVError>"
-            Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", foo)
+            sResponseXML = "<?xml version=""1.0"" ?><EXDAVError type=""" & Ex.GetType.Name & """><Message>" & System.Security.SecurityElement.Escape(Ex.Message) & "</Message></EXDAVError>"
+            Throw New ExDAVException(m_URI, "There was an error processing the web request.  See the ErrXML property for more details.", sResponseXML)
         End Try
     End Function
     ''' <summary>

@@ -102,40 +102,40 @@ Public Class ExResponse
             Dim stylesheet As New XslCompiledTransform
             Dim sw As New StringWriter
             Dim doc As New XmlDocument
-            Dim resp As New XmlDocument
+            Dim xslDoc As New XmlDocument
             Dim myAttribute As XmlAttribute
             Dim newAttribute As XmlAttribute
             Dim xmlNS As XmlNamespaceManager
             Dim s As String
             Dim node As XmlNode
-            Dim r As XPathNavigator
-            Dim r2 As XPathNavigator
-            Dim xml_ex As XmlSerializer
+            Dim docNav As XPathNavigator
+            Dim xslNav As XPathNavigator
+            Dim serializer As XmlSerializer
             Dim sr As System.IO.StringReader
             Try
                 If Not m_ResultType = ResultType.Find Then
                     Throw New ExDAVException(New Uri("http://tempuri.org"), "You cannot transform an object from any type of request other than a find")
                 End If
-                resp.Load(My.Settings.ExDAVServiceURL & "ExTransform.xslt")
+                xslDoc.Load(My.Settings.ExDAVServiceURL & "ExTransform.xslt")
                 doc.XmlResolver = Nothing
                 doc.LoadXml(m_RawXML)
-                xmlNS = New XmlNamespaceManager(resp.NameTable)
+                xmlNS = New XmlNamespaceManager(xslDoc.NameTable)
                 xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
-                node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
+                node = xslDoc.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
                 node.Attributes("select").Value = "string('" & Replace(Replace(m_URI.ToString, " ", "%20"), "'", "%27") & "')"
                 For Each myAttribute In doc.DocumentElement.Attributes
-                    newAttribute = resp.createAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
+                    newAttribute = xslDoc.createAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
                     newAttribute.Value = myAttribute.Value
-                    resp.DocumentElement.Attributes.Append(newAttribute)
+                    xslDoc.DocumentElement.Attributes.Append(newAttribute)
                 Next
-                r = doc.CreateNavigator
-                r2 = resp.CreateNavigator
-                stylesheet.Load(r2)
-                stylesheet.Transform(r, Nothing, sw)
+                docNav = doc.CreateNavigator
+                xslNav = xslDoc.CreateNavigator
+                stylesheet.Load(xslNav)
+                stylesheet.Transform(docNav, Nothing, sw)
                 s = sw.ToString
                 sr = New System.IO.StringReader(s)
-                xml_ex = New XmlSerializer(GetType(ExObject))
-                m_ExObject = CType(xml_ex.Deserialize(sr), ExObject)
+                serializer = New XmlSerializer(GetType(ExObject))
+                m_ExObject = CType(serializer.Deserialize(sr), ExObject)
             Catch ExDAVerr As ExDAVException
                 Throw ExDAVerr
             Catch Ex As Exception
@@ -153,14 +153,14 @@ Public Class ExResponse
         Dim stylesheet As New XslCompiledTransform
         Dim sw As New StringWriter
         Dim doc As New XmlDocument
-        Dim resp As New XmlDocument
+        Dim xslDoc As New XmlDocument
         Dim myAttribute As XmlAttribute
         Dim newAttribute As XmlAttribute
         Dim xmlNS As XmlNamespaceManager
         Dim sr As System.IO.StringReader
         Dim node As XmlNode
-        Dim r As XPathNavigator
-        Dim r2 As XPathNavigator
+        Dim docNav As XPathNavigator
+        Dim xslNav As XPathNavigator
 
         If strDataSetName = "" Then strDataSetName = "DsResponses"
         If strTableName = "" Then strTableName = "Responses"
@@ -172,27 +172,27 @@ Public Class ExResponse
             Throw New ExDAVException(m_URI, "Invalid Table Name.  Only letters and '_' are allowed")
         End If
 
-        resp.Load(My.Settings.ExDAVServiceURL & "DsTransform.xslt")
+        xslDoc.Load(My.Settings.ExDAVServiceURL & "DsTransform.xslt")
         doc.XmlResolver = Nothing
         doc.LoadXml(m_RawXML)
-        xmlNS = New XmlNamespaceManager(resp.NameTable)
+        xmlNS = New XmlNamespaceManager(xslDoc.NameTable)
         xmlNS.AddNamespace("xsl", "http://www.w3.org/1999/XSL/Transform")
-        node = resp.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
+        node = xslDoc.SelectSingleNode("//xsl:variable[@name='RootURL']", xmlNS)
         node.Attributes("select").Value = "string('" & Replace(Replace(m_URI.ToString, " ", "%20"), "'", "%27") & "')"
-        node = resp.SelectSingleNode("//xsl:variable[@name='DataSetName']", xmlNS)
+        node = xslDoc.SelectSingleNode("//xsl:variable[@name='DataSetName']", xmlNS)
         node.Attributes("select").Value = "string('" & strDataSetName & "')"
-        For Each node In resp.SelectNodes("//xsl:variable[@name='TableName']", xmlNS)
+        For Each node In xslDoc.SelectNodes("//xsl:variable[@name='TableName']", xmlNS)
             node.Attributes("select").Value = "string('" & strTableName & "')"
         Next
         For Each myAttribute In doc.DocumentElement.Attributes
-            newAttribute = resp.CreateAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
+            newAttribute = xslDoc.CreateAttribute(myAttribute.Prefix, myAttribute.LocalName, myAttribute.NamespaceURI)
             newAttribute.Value = myAttribute.Value
-            resp.DocumentElement.Attributes.Append(newAttribute)
+            xslDoc.DocumentElement.Attributes.Append(newAttribute)
         Next
-        r = doc.CreateNavigator
-        r2 = resp.CreateNavigator
-        stylesheet.Load(r2)
-        stylesheet.Transform(r, Nothing, sw)
+        docNav = doc.CreateNavigator
+        xslNav = xslDoc.CreateNavigator
+        stylesheet.Load(xslNav)
+        stylesheet.Transform(docNav, Nothing, sw)
         sr = New System.IO.StringReader(sw.ToString)
         ds.ReadXml(sr)
         Return ds
@@ -246,9 +246,9 @@ Public Class ExResponse
     End Sub
     Private Function ValidateNames(ByVal s As String) As Boolean
         Dim c As Char
-        Dim c2C() As Char
-        c2C = s.ToCharArray
-        For Each c In c2C
+        Dim chars() As Char
+        chars = s.ToCharArray
+        For Each c In chars
             If Not Char.IsLetter(c) Then
                 If Not c = "_"c Then
                     Return False
