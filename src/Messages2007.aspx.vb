@@ -46,15 +46,15 @@ Public Class Messages2007
     End Sub
 
     Private Sub DisplayLabel()
-        Dim _JavaSciprtString As String
+        Dim _JavaScriptString As String
         Dim tmplink As String
 
-        Dim seSearchPluginEntity As MELRILIX.Document.Entity.Admin.SearchPluginEntity = DocumentHelper.GetPluginDetails(objExchange2007.DocumentAccountId, DocumentHelper.GetControlName(CType(Me, System.Web.UI.Page)), objExchange2007.DocumentUserKey)
+        Dim seSearchPluginEntity As MELRILIX.Document.Entity.Admin.SearchPluginEntity = DocumentHelper.GetPluginDetails(objExchange2007.DocumentAccountId, DocumentHelper.GetControlName(Me), objExchange2007.DocumentUserKey)
         lblTitle.InnerText = seSearchPluginEntity.SearchpluginName
         tmplink = "../desktop/CustomizeControlPage.aspx?pluginname=" & System.Web.HttpUtility.UrlEncode(seSearchPluginEntity.ControlName) & "&pluginpath=" & System.Web.HttpUtility.UrlEncode(seSearchPluginEntity.ControlPath) & "&plugintype=" & System.Web.HttpUtility.UrlEncode(CStr(CInt(seSearchPluginEntity.SearchPluginType)))
-        _JavaSciprtString = "<script>" & "function NavigateWindowINplugin() { window.parent.location.href = '" & tmplink & "'; }" & "</script>"
+        _JavaScriptString = "<script>" & "function NavigateWindowINplugin() { window.parent.location.href = '" & tmplink & "'; }" & "</script>"
         If Not Page.IsClientScriptBlockRegistered("captionClickFunction") Then
-            Page.RegisterClientScriptBlock("captionClickFunction", _JavaSciprtString)
+            Page.RegisterClientScriptBlock("captionClickFunction", _JavaScriptString)
         End If
     End Sub
 #End Region

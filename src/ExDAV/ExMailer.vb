@@ -160,8 +160,7 @@ Namespace ExDAV
 
                 ' This call might fail if the object is not in a valid
                 ' state: it returns HTTP 500 error.
-                Dim newWr As WebResponse = wr.GetResponse()
-                hwr = CType(newWr, HttpWebResponse)
+                hwr = CType(wr.GetResponse(), HttpWebResponse)
                 hwr.GetResponseStream().Close()
 
                 Return hwr

@@ -169,9 +169,7 @@ Namespace ExDAV
 
         ' Checks to see if the object is contained in the collection.
         Public Function Contains(ByVal o As Object) As Boolean Implements IList.Contains
-            Dim bResult As Boolean
-            bResult = m_list.Contains(o)
-            Return bResult
+            Return m_list.Contains(o)
         End Function
 
         ' Adds the specified object to the collection.

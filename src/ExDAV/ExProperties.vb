@@ -45,9 +45,7 @@ Public Class ExProperties : Inherits ExDAVCollection
     End Function
 
     Public Function GetProperty(ByVal sURN As String, ByVal sLocalName As String) As ExProperty
-        Dim oExProp As Object = Me(sURN, sLocalName)
-        If oExProp Is Nothing Then Return CType(oExProp, ExProperty)
-        Return CType(oExProp, ExProperty)
+        Return Me(sURN, sLocalName)
     End Function
     Private Function AddPrefix(ByVal ExProp As ExProperty) As ExProperty
         Dim oExProp As ExProperty
@@ -122,13 +120,10 @@ Public Class ExProperties : Inherits ExDAVCollection
     End Sub
 
     Public Sub SetPropsAsString(ByVal sURN As String, ByVal sLocalNames() As String)
-        Dim i As Integer = 0
-        Dim ub As Integer
         Dim sLocalName As String
 
         For Each sLocalName In sLocalNames
             Add(sURN, sLocalName)
-            i += 1
         Next
     End Sub
 

@@ -198,14 +198,12 @@ Public Class ExResponse
         Return ds
     End Function
     Public Function GetDatasetXMLReader(ByVal strDataSetName As String, ByVal strTableName As String) As System.IO.StringReader
-        Dim ds As New DataSet
-        ds = GetDataSet(strDataSetName, strTableName)
+        Dim ds As DataSet = GetDataSet(strDataSetName, strTableName)
         Dim sr As New System.IO.StringReader(ds.GetXml)
         Return sr
     End Function
     Public Function GetDatasetSchemaXMLReader(ByVal strDataSetName As String, ByVal strTableName As String) As System.IO.StringReader
-        Dim ds As New DataSet
-        ds = GetDataSet(strDataSetName, strTableName)
+        Dim ds As DataSet = GetDataSet(strDataSetName, strTableName)
         Dim sr As New System.IO.StringReader(ds.GetXmlSchema)
         Return sr
     End Function

@@ -38,26 +38,19 @@ Public Class ExSearcher
         Dim resp As ExResponse
         Dim propName As String
         Dim URN As String
-        Dim myErr As ExDAVException
-        Dim myErr2 As ExDAVException
-        Dim myErr3 As ExDAVException
-        Dim myErr4 As ExDAVException
         Dim AloneProps() As Boolean
-        If Me.uURI.AbsoluteUri.ToString.Trim = "" Then
-            myErr = New ExDAVException(Me.uURI, "There is no URI specified.  Please specify a valid URI and try again.")
-            Return myErr.ResponseError
+        If Me.uURI.AbsoluteUri.Trim = "" Then
+            Return New ExDAVException(Me.uURI, "There is no URI specified.  Please specify a valid URI and try again.").ResponseError
         End If
         Dim AloneProperties() As String
         ReDim AloneProperties(3)
 
         req = WebRequest.Create(Me.uURI.ToString)
         If InStr(LCase(sWhere), "where") <= 0 Then
-            myErr2 = New ExDAVException(Me.uURI, "The WHERE clause is malformed (The word 'WHERE' does not appear).  Please check your WHERE clause and submit the request again.")
-            Throw myErr2
+            Throw New ExDAVException(Me.uURI, "The WHERE clause is malformed (The word 'WHERE' does not appear).  Please check your WHERE clause and submit the request again.")
         End If
         If Me.ExProps.Count < 1 Then
-            myErr3 = New ExDAVException(Me.uURI, "There are no properties to be searched.  Please add ExProperty objects to the ExProps collection.")
-            Return myErr3.ResponseError
+            Return New ExDAVException(Me.uURI, "There are no properties to be searched.  Please add ExProperty objects to the ExProps collection.").ResponseError
         End If
         'populate AloneProporties so that we know which properties we're going to search from EX_*
         AloneProperties(0) = "contentclass"
@@ -88,9 +81,9 @@ Public Class ExSearcher
 
         strSearch = strSearch.Substring(0, Len(strSearch) - 2)
         If Me.Depth = ExRequestDepths.AllChildrenWithoutRoot Or Me.Depth = ExRequestDepths.AllChildrenWithRoot Then
-            strSearch = strSearch & " FROM SCOPE('deep traversal of """ & Me.uURI.AbsolutePath.ToString & """') "
+            strSearch = strSearch & " FROM SCOPE('deep traversal of """ & Me.uURI.AbsolutePath & """') "
         Else
-            strSearch = strSearch & " FROM SCOPE('shallow traversal of """ & Me.uURI.AbsoluteUri.ToString & """') "
+            strSearch = strSearch & " FROM SCOPE('shallow traversal of """ & Me.uURI.AbsoluteUri & """') "
         End If
         strSearch = strSearch & sWhere
         strReq = ("<?xml version=""1.0""?><D:searchrequest xmlns:D = ""DAV:""><D:sql>" & System.Security.SecurityElement.Escape(strSearch) & "</D:sql></D:searchrequest>")
@@ -98,7 +91,7 @@ Public Class ExSearcher
         dt = New ExDAV.DepthTranslater
         strDepth = dt.GetStringFromDepth(Me.Depth)
         If bSecure Then
-            req.Credentials = CType(Me.Credential, ICredentials)
+            req.Credentials = Me.Credential
         End If
         req.ContentType = "text/xml"
         req.ContentLength = rBytes.Length
@@ -112,8 +105,7 @@ Public Class ExSearcher
             resp = GetDAVResponse(rBytes, req)
             resp.RequestResultType = ExDAV.ExResponse.ResultType.Search
         Catch ExDerr As ExDAVException
-            myErr4 = New ExDAVException(Me.uURI, ExDerr.ToString)
-            Throw myErr4
+            Throw New ExDAVException(Me.uURI, ExDerr.ToString)
         End Try
         Return resp
 
@@ -142,21 +134,16 @@ Public Class ExSearcher
         Dim strDepth As String
         Dim resp As ExResponse
         Dim response As String
-        Dim myErr As ExDAVException
-        Dim myErr2 As ExDAVException
-        Dim myErr3 As ExDAVException
 
-        If Me.uURI.AbsoluteUri.ToString.Trim = "" Then
-            myErr = New ExDAVException(Me.uURI, "There is no URI specified.  Please specify a valid URI and try again.")
-            Return myErr.ResponseError
+        If Me.uURI.AbsoluteUri.Trim = "" Then
+            Return New ExDAVException(Me.uURI, "There is no URI specified.  Please specify a valid URI and try again.").ResponseError
         End If
 
         ReDim AloneProperties(3)
         req = WebRequest.Create(Me.uURI.ToString)
 
         If Me.ExProps.Count < 1 Then
-            myErr2 = New ExDAVException(Me.uURI, "There are no properties to be searched.  Please add ExProperty objects to the ExProps collection.")
-            Return myErr2.ResponseError
+            Return New ExDAVException(Me.uURI, "There are no properties to be searched.  Please add ExProperty objects to the ExProps collection.").ResponseError
         End If
         doc = New XmlDocument
         'populate AloneProporties so that we know which properties we're going to search from EX_*
@@ -197,7 +184,7 @@ Public Class ExSearcher
         dt = New ExDAV.DepthTranslater
         strDepth = dt.GetStringFromDepth(Me.Depth)
         If bSecure Then
-            req.Credentials = CType(Me.Credential, ICredentials)
+            req.Credentials = Me.Credential
         End If
         req.ContentType = "text/xml"
         req.ContentLength = rBytes.Length
@@ -208,8 +195,7 @@ Public Class ExSearcher
             resp = GetDAVResponse(rBytes, req)
             resp.RequestResultType = ExResponse.ResultType.Find
         Catch ExDerr As ExDAVException
-            myErr3 = New ExDAVException(Me.uURI, ExDerr.ToString, ExDerr.ResponseError.ResponseXML, ExDerr.WebResponse)
-            Throw myErr3
+            Throw New ExDAVException(Me.uURI, ExDerr.ToString, ExDerr.ResponseError.ResponseXML, ExDerr.WebResponse)
         End Try
         Return resp
     End Function
