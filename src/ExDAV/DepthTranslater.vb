@@ -16,8 +16,8 @@ Public Class DepthTranslater
                 Return "infinity,noroot"
         End Select
     End Function
-    Public Function GetDepthFromString(ByVal eDepth As String) As ExRequest.ExRequestDepths
-        Select Case eDepth
+    Public Function GetDepthFromString(ByVal sDepth As String) As ExRequest.ExRequestDepths
+        Select Case sDepth
             Case ""
                 Return ExRequest.ExRequestDepths.NullDepth
             Case "0"
